@@ -57,8 +57,8 @@ Module Module1
     End Structure
 
     Declare Auto Function GetFileInformationByHandle Lib "kernel32" (ByVal FileHandle As IntPtr, ByRef BY_HANDLE_FILE_INFORMATION As lpFileInformation) As Integer
-    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Long) As Long
-    Private Declare Function CreateFile Lib "kernel32" Alias "CreateFileA" (ByVal lpFileName As String, ByVal dwDesiredAccess As Integer, ByVal dwShareMode As Integer, ByVal lpSecurityAttributes As IntPtr, ByVal dwCreationDisposition As Integer, ByVal dwFlagsAndAttributes As Integer, ByVal hTemplateFile As IntPtr) As IntPtr
+    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As IntPtr) As Integer
+    Private Declare Unicode Function CreateFile Lib "kernel32" Alias "CreateFileW" (ByVal lpFileName As String, ByVal dwDesiredAccess As Integer, ByVal dwShareMode As Integer, ByVal lpSecurityAttributes As IntPtr, ByVal dwCreationDisposition As Integer, ByVal dwFlagsAndAttributes As Integer, ByVal hTemplateFile As IntPtr) As IntPtr
 
     Private filecount As Integer = 0 'this variable carries the count of the scanned files
     Private dircount As Integer = 0 'this variable carries the count of the scanned directories'
@@ -86,7 +86,7 @@ Module Module1
 
         Dim functionname, servername, outputfilefolder, outputfileacl, outputfilefiles, outputfilefolderrelations, outputfiledisktofolder, startdirectory, drive, serverstring, serverstringreplace, scanfolder, scanfiles, loglevel As String 'These strings carry the parameters given to the sub main
 
-        functionname = My.Application.CommandLineArgs(0) '(0) carries the functionname'
+        functionname = If(My.Application.CommandLineArgs.Count > 0, My.Application.CommandLineArgs(0), "") '(0) carries the functionname'
         console.writeline("(Rightsscanner) Starting Rightsscanner with function: " + functionname)
         ' Any other function name ends the run after the banner.
         If functionname.Equals("getfolders") Then
@@ -224,7 +224,7 @@ Module Module1
         Try
 
             For l = 0 To excludepatharray.Length - 1
-                If excludepatharray(l) Is "" Then
+                If excludepatharray(l) = "" Then
                 ElseIf startdirectory.Contains(drive + excludepatharray(l)) Then
                     ' This flag marks the folder as excluded, not inherited. An excluded folder
                     ' writes no records and its subtree is never descended into, because the
@@ -268,7 +268,7 @@ Module Module1
             End If
 
         Catch ex As Exception
-            direrr = direrr + 1'increase the dir count
+            Interlocked.Increment(direrr) 'increase the dir count
             Console.WriteLine("[(Rightsscanner) Error reading Security Informations for Directory] : " + startdirectory)
 
             Dim parentdir As DirectoryInfo = dir.Parent
@@ -360,7 +360,7 @@ Module Module1
                     CloseHandle(handleDir1)
                 End If
 
-                dircount = dircount + 1'increase the dir count'
+                Interlocked.Increment(dircount) 'increase the dir count'
 
                 ' Progress is printed when the count ends in 000, that is, every 1000th folder.
                 If dircount.ToString.EndsWith("000") Then
@@ -491,7 +491,7 @@ Module Module1
 
                                      ' This counts every file whose security was read, including
                                      ' those the scanfiles filter below leaves out of the output.
-                                     filecount = filecount + 1 'increase the file count'
+                                     Interlocked.Increment(filecount) 'increase the file count'
 
                                      ' Progress for files is printed every 10000th file.
                                      If filecount.ToString.EndsWith("0000") Then
@@ -585,7 +585,7 @@ Module Module1
                                          outputfilestreamfiles.WriteLine(filetext)
                                      End SyncLock
 
-                                     fileerr = fileerr + 1 'increase the file error count
+                                     Interlocked.Increment(fileerr) 'increase the file error count
                                  End Try
 
                              End Sub)
@@ -595,7 +595,7 @@ Module Module1
                         ' This is reached when the folder's files can't be enumerated. It counts
                         ' one error for the whole folder, however many files it holds.
                         Console.WriteLine("[Error Files]")
-                        fileerr = fileerr + 1 'increase the file error count
+                        Interlocked.Increment(fileerr) 'increase the file error count
                         Console.WriteLine(ex.Message)
 
                     End Try
@@ -626,7 +626,7 @@ Module Module1
 
                     Console.WriteLine("[ERROR - Subdir]")
                     Console.WriteLine(ex.Message)
-                    direrr = direrr + 1
+                    Interlocked.Increment(direrr)
 
                 End Try
 

@@ -82,12 +82,15 @@ Public Class ScannerTests
     Public Sub ScanWritesFoldersRelationsFilesAclsAndDiskToFolder()
         ' One subfolder per level scans one folder at a time, so records come in order and the
         ' closing counts can't race.
-        MakeFiles("f1.txt", "a/f2.txt", "a/aa/f3.txt")
+        ' A name outside the ANSI code page and a path past the classic 260 characters are
+        ' recorded like any other.
+        Dim deep = New String("d"c, 250)
+        MakeFiles("f1.txt", "ж/f2.txt", "ж/" & deep & "/f3.txt")
         Dim output = Scan("all", "", "0")
 
         Dim folders = Records("folders")
-        Assert.Equal({server, server & "\a", server & "\a\aa"}, folders.Select(Function(folder) folder("folderid")))
-        Assert.Equal({"z$", "a", "aa"}, folders.Select(Function(folder) folder("name")))
+        Assert.Equal({server, server & "\ж", server & "\ж\" & deep}, folders.Select(Function(folder) folder("folderid")))
+        Assert.Equal({"z$", "ж", deep}, folders.Select(Function(folder) folder("name")))
         Assert.All(folders, Sub(folder) Assert.Matches("^SRV-(-?\d+-){2}-?\d+$", folder("uniqueid")))
         Assert.All(folders, Sub(folder) Assert.StartsWith("S-1-", folder("owner")))
         Dim ids = folders.Select(Function(folder) folder("uniqueid")).ToArray()
@@ -95,7 +98,7 @@ Public Class ScannerTests
         Assert.Equal({ids(0) & ">SRV"}, Records("disktofolder").Select(Function(relation) relation("sourceuniqueid") & ">" & relation("targetuniqueid")))
 
         Dim files = Records("files")
-        Assert.Equal({server & "\f1.txt", server & "\a\f2.txt", server & "\a\aa\f3.txt"}, files.Select(Function(record) record("fileid")))
+        Assert.Equal({server & "\f1.txt", server & "\ж\f2.txt", server & "\ж\" & deep & "\f3.txt"}, files.Select(Function(record) record("fileid")))
         Assert.Equal(ids, files.Select(Function(record) record("parentuniqueid")))
         Assert.All(files, Sub(record) Assert.Equal("false", record("scanerror")))
 
