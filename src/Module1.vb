@@ -242,10 +242,9 @@ Module Module1
                 'Get the content of the directory
                 Path = dir.FullName
 
-                ' FILE_FLAG_BACKUP_SEMANTICS is what lets CreateFile open a directory handle, and
-                ' 3 is OPEN_EXISTING.
-                Dim handleDir As Long = CreateFile(Path, GENERIC_READ, FILE_SHARE_READ, IntPtr.Zero, 3, FILE_FLAG_BACKUP_SEMANTICS, Nothing)
-                If handleDir = -1 Then
+                ' FILE_FLAG_BACKUP_SEMANTICS is what lets CreateFile open a directory handle.
+                Dim handleDir As Long = CreateFile(Path, GENERIC_READ, FILE_SHARE_READ, IntPtr.Zero, OPEN_EXISTING, FILE_FLAG_BACKUP_SEMANTICS, Nothing)
+                If handleDir = INVALID_HANDLE_VALUE Then
                     Throw New Exception("An exception has occurred.")
                 End If
 
@@ -281,8 +280,8 @@ Module Module1
 
                 'Get the content of the directory
                 Path = parentdir.FullName
-                Dim handleDir1 As Long = CreateFile(Path, GENERIC_READ, FILE_SHARE_READ, IntPtr.Zero, 3, FILE_FLAG_BACKUP_SEMANTICS, Nothing)
-                If handleDir1 = -1 Then
+                Dim handleDir1 As Long = CreateFile(Path, GENERIC_READ, FILE_SHARE_READ, IntPtr.Zero, OPEN_EXISTING, FILE_FLAG_BACKUP_SEMANTICS, Nothing)
+                If handleDir1 = INVALID_HANDLE_VALUE Then
                     ' This throw leaves the Catch block and getFolders itself. For a subfolder it
                     ' reaches the parent through Parallel.ForEach and is counted by the parent's
                     ' "[ERROR - Subdir]" handler.
@@ -346,8 +345,8 @@ Module Module1
 
                     'Get the content of the directory
                     Path = parentdir.FullName
-                    Dim handleDir1 As Long = CreateFile(Path, GENERIC_READ, FILE_SHARE_READ, IntPtr.Zero, 3, FILE_FLAG_BACKUP_SEMANTICS, Nothing)
-                    If handleDir1 = -1 Then
+                    Dim handleDir1 As Long = CreateFile(Path, GENERIC_READ, FILE_SHARE_READ, IntPtr.Zero, OPEN_EXISTING, FILE_FLAG_BACKUP_SEMANTICS, Nothing)
+                    If handleDir1 = INVALID_HANDLE_VALUE Then
                         ' This code is outside the Try above, so a parent that can't be opened
                         ' ends this call. The same parent-level handler applies as for the Catch
                         ' block.
