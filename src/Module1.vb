@@ -43,7 +43,7 @@ Module Module1
     ''' This mirrors the BY_HANDLE_FILE_INFORMATION layout filled in by GetFileInformationByHandle,
     ''' so the field order and sizes must stay as they are.
     ''' </summary>
-    Structure lpFileInformation
+    Structure BY_HANDLE_FILE_INFORMATION
         Dim dwFileAttributes As Integer
         Dim ftCreationTime As FILETIME
         Dim ftLastAccessTime As FILETIME
@@ -56,7 +56,7 @@ Module Module1
         Dim nFileIndexLow As Integer
     End Structure
 
-    Declare Auto Function GetFileInformationByHandle Lib "kernel32" (ByVal FileHandle As IntPtr, ByRef BY_HANDLE_FILE_INFORMATION As lpFileInformation) As Integer
+    Declare Auto Function GetFileInformationByHandle Lib "kernel32" (ByVal FileHandle As IntPtr, ByRef lpFileInformation As BY_HANDLE_FILE_INFORMATION) As Integer
     Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As IntPtr) As Integer
     Private Declare Unicode Function CreateFile Lib "kernel32" Alias "CreateFileW" (ByVal lpFileName As String, ByVal dwDesiredAccess As Integer, ByVal dwShareMode As Integer, ByVal lpSecurityAttributes As IntPtr, ByVal dwCreationDisposition As Integer, ByVal dwFlagsAndAttributes As Integer, ByVal hTemplateFile As IntPtr) As IntPtr
 
@@ -248,7 +248,7 @@ Module Module1
                     Throw New Exception("An exception has occurred.")
                 End If
 
-                Dim infoFile As lpFileInformation
+                Dim infoFile As BY_HANDLE_FILE_INFORMATION
                 GetFileInformationByHandle(handleDir, infoFile)
                 ' The id is servername-volumeserial-indexLow-indexHigh, for example
                 ' "SRV-305419896-4711-65536". It names the folder by its NTFS file index rather
@@ -288,7 +288,7 @@ Module Module1
                     Throw New Exception("An exception has occurred.")
                 End If
 
-                Dim infoFile1 As lpFileInformation
+                Dim infoFile1 As BY_HANDLE_FILE_INFORMATION
                 GetFileInformationByHandle(handleDir1, infoFile1)
                 parentdirid = servername + "-" + CType(infoFile1.dwVolumeSerialNumber, String) + "-" + CType(infoFile1.nFileIndexLow, String) + "-" + CType(infoFile1.nFileIndexHigh, String)
                 CloseHandle(handleDir1)
@@ -353,7 +353,7 @@ Module Module1
                         Throw New Exception("An exception has occurred.")
                     End If
 
-                    Dim infoFile1 As lpFileInformation
+                    Dim infoFile1 As BY_HANDLE_FILE_INFORMATION
                     GetFileInformationByHandle(handleDir1, infoFile1)
                     parentdirid = servername + "-" + CType(infoFile1.dwVolumeSerialNumber, String) + "-" + CType(infoFile1.nFileIndexLow, String) + "-" + CType(infoFile1.nFileIndexHigh, String)
                     CloseHandle(handleDir1)
@@ -518,7 +518,7 @@ Module Module1
 
                                          Dim filehashcode As String
 
-                                         Dim f As lpFileInformation
+                                         Dim f As BY_HANDLE_FILE_INFORMATION
 
                                          Dim IPath As String
 
