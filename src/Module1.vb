@@ -212,11 +212,11 @@ Module Module1
         'read in the current folder and write it to the output file
         Dim acl As DirectorySecurity
         Dim dir As DirectoryInfo
-        Dim currentDirectory As Object
+        Dim directoryaccessrules As Object
         Dim currentDirectoryid As String
         Dim hasacl As Boolean = True
         Dim owner As SecurityIdentifier
-        Dim isinherited As Boolean = False
+        Dim isexcluded As Boolean = False
         Dim Path As String
 
         Dim l As Integer
@@ -226,15 +226,14 @@ Module Module1
             For l = 0 To excludepatharray.Length - 1
                 If excludepatharray(l) = "" Then
                 ElseIf startdirectory.Contains(drive + excludepatharray(l)) Then
-                    ' This flag marks the folder as excluded, not inherited. An excluded folder
-                    ' writes no records and its subtree is never descended into, because the
-                    ' recursion below sits inside the not-excluded branch.
-                    isinherited = True
+                    ' An excluded folder writes no records and its subtree is never descended
+                    ' into, because the recursion below sits inside the not-excluded branch.
+                    isexcluded = True
                     Console.WriteLine("[(Rightsscanner) Path is excluded] : " + startdirectory)
                 End If
             Next
 
-            If isinherited = True Then
+            If isexcluded = True Then
 
             Else
 
@@ -261,9 +260,9 @@ Module Module1
                 acl = dir.GetAccessControl()
 
                 ' Then get the acls which are not inherited'
-                currentdirectory = acl.GetAccessRules(True, False, GetType(SecurityIdentifier))
+                directoryaccessrules = acl.GetAccessRules(True, False, GetType(SecurityIdentifier))
 
-                Owner = acl.GetOwner(GetType(SecurityIdentifier))
+                owner = acl.GetOwner(GetType(SecurityIdentifier))
             End If
 
         Catch ex As Exception
@@ -327,7 +326,7 @@ Module Module1
 
         If hasacl = True Then
 
-            If isinherited = True Then ' if inherited
+            If isexcluded = True Then ' if excluded
 
             Else ' if not inherited
 
@@ -375,9 +374,9 @@ Module Module1
                     directoryinherited = True
                 End If
 
-                ' currentDirectory holds only explicit rules, so a folder with nothing but
+                ' directoryaccessrules holds only explicit rules, so a folder with nothing but
                 ' inherited rules writes no ACL lines.
-                For Each accessRule As FileSystemAccessRule In currentDirectory
+                For Each accessRule As FileSystemAccessRule In directoryaccessrules
 
                     '--- -------First Folder ACL Handling--------------------
                     If aclentryempty = True Then
