@@ -515,7 +515,7 @@ Module Module1
                                      ' files that carry no inherited rule at all.
                                      If (scanfiles = "all") Or (scanfiles <> "all") And (fileinh = "0") Then
 
-                                         Dim filehashcode As String
+                                         Dim currentFileid As String
 
                                          Dim f As BY_HANDLE_FILE_INFORMATION
 
@@ -533,14 +533,14 @@ Module Module1
 
                                          GetFileInformationByHandle(handleFile, f)
 
-                                         filehashcode = servername + "-" + CType(f.dwVolumeSerialNumber, String) + "-" + CType(f.nFileIndexLow, String) + "-" + CType(f.nFileIndexHigh, String)
+                                         currentFileid = servername + "-" + CType(f.dwVolumeSerialNumber, String) + "-" + CType(f.nFileIndexLow, String) + "-" + CType(f.nFileIndexHigh, String)
                                          CloseHandle(handleFile)
                                          aclentryempty = True
 
                                          For Each accessRule As FileSystemAccessRule In fileaccessrule
 
                                              SyncLock outputfilestreamacl
-                                                 Dim text = """sourceuniqueid:" + filehashcode + """;""targetuniqueid:" + accessRule.IdentityReference.ToString + """;""level:" + accessRule.FileSystemRights.ToString + """;""type:" + accessRule.AccessControlType.ToString + """;""inherited:0"";""inheritanceflags:" & accessRule.InheritanceFlags & """"
+                                                 Dim text = """sourceuniqueid:" + currentFileid + """;""targetuniqueid:" + accessRule.IdentityReference.ToString + """;""level:" + accessRule.FileSystemRights.ToString + """;""type:" + accessRule.AccessControlType.ToString + """;""inherited:0"";""inheritanceflags:" & accessRule.InheritanceFlags & """"
                                                  outputfilestreamacl.WriteLine(text)
                                              End SyncLock
 
@@ -552,7 +552,7 @@ Module Module1
                                              ' parentuniqueid is the containing folder's
                                              ' index-based id, which ties each file to its folder
                                              ' record.
-                                             Dim filetext = """uniqueid:" + filehashcode + """;""fileid:" + thisfile.FullName.Replace(drive, serverstringreplace) + """;""owner:" + fileowner.ToString + """;""name:" + thisfile.Name + """;""parentuniqueid:" + currentDirectoryid + """;""isinherited:" + fileinh + """;""scanerror:false"""
+                                             Dim filetext = """uniqueid:" + currentFileid + """;""fileid:" + thisfile.FullName.Replace(drive, serverstringreplace) + """;""owner:" + fileowner.ToString + """;""name:" + thisfile.Name + """;""parentuniqueid:" + currentDirectoryid + """;""isinherited:" + fileinh + """;""scanerror:false"""
                                              Dim length = thisfile.FullName.Length - 3
                                              filetext = filetext & ";""length:" & length & """"
 
