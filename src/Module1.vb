@@ -171,9 +171,6 @@ Module Module1
                 Dim outputfilestreamacl As IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(outputfileacl, True)
                 Dim outputfilestreamdisktofolder As IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(outputfiledisktofolder, True)
                 Dim filehashset As New System.Collections.Hashtable
-                Dim foldersfilehashset As New System.Collections.Hashtable
-                Dim allfiles As New List(Of System.Collections.Hashtable)
-                Dim rootdirhash As New System.Collections.Hashtable
 
                 console.writeline("(Rightsscanner) Starting function getFolders...")
 
