@@ -516,14 +516,14 @@ Module Module1
 
                                          Dim f As BY_HANDLE_FILE_INFORMATION
 
-                                         Dim IPath As String
+                                         Dim filepath As String
 
-                                         IPath = file.FullName
+                                         filepath = file.FullName
                                          ' Share mode 0 asks for exclusive access, so a file that
                                          ' is open elsewhere can fail with a sharing violation.
                                          ' That failure goes through the Catch below as a
                                          ' scanerror:true record.
-                                         Dim handleFile As Long = CreateFile(IPath, GENERIC_READ, 0, IntPtr.Zero, OPEN_EXISTING, FILE_FLAG_NO_BUFFERING, Nothing)
+                                         Dim handleFile As Long = CreateFile(filepath, GENERIC_READ, 0, IntPtr.Zero, OPEN_EXISTING, FILE_FLAG_NO_BUFFERING, Nothing)
                                          If handleFile = INVALID_HANDLE_VALUE Then
                                              Throw New Exception("An exception has occurred.")
                                          End If
